@@ -105,6 +105,12 @@ Public Class Form1
         timerNavigating.Enabled = False
     End Sub
 
+    Private Sub AxWebBrowser1_DocumentComplete(ByVal sender As Object, ByVal e As AxSHDocVw.DWebBrowserEvents2_DocumentCompleteEvent)
+        Dim doc As HTMLDocumentEvents2_Event = AxWebBrowser1.Document
+        AddHandler doc.onmouseover, AddressOf mouseproc
+        AddHandler doc.onmouseout, AddressOf mouseleaveproc
+    End Sub
+
     Private Sub mouseproc(ByVal obj As IHTMLEventObj)
         showForm()
     End Sub
