@@ -170,11 +170,9 @@ Public Class FormTests
     Public Sub PanelFadesComesBackOnHoverAndFadesAfterTheMouseLeaves()
         WithForm(ContentServerFixture.ServerPort,
             Sub(form)
-                Dim browser As Object = Member(form, "AxWebBrowser1")
                 Dim timer As Object = Member(form, "timerFadeOut")
-                WaitUntil(Function() browser.Document IsNot Nothing)
                 Assert.Equal(30000, timer.Interval)
-                OnFormThread(form, Sub() timer.Interval = 100)
+                Dim browser As Object = FadeOnceThePageLoads(form)
                 WaitUntil(Function() form.Opacity < 0.05)
                 OnFormThread(form, Sub() MouseEvent(browser, "OnMouseEnter"))
                 Assert.Equal(0.7, form.Opacity, 2)
@@ -188,15 +186,21 @@ Public Class FormTests
     Public Sub HoverDuringAFadeStopsItAtSeventyPercent()
         WithForm(ContentServerFixture.ServerPort,
             Sub(form)
-                Dim browser As Object = Member(form, "AxWebBrowser1")
-                WaitUntil(Function() browser.Document IsNot Nothing)
-                OnFormThread(form, Sub() Member(form, "timerFadeOut").Interval = 100)
+                Dim browser As Object = FadeOnceThePageLoads(form)
                 WaitUntil(Function() form.Opacity < 0.5)
                 OnFormThread(form, Sub() MouseEvent(browser, "OnMouseEnter"))
                 Thread.Sleep(1500)
                 Assert.Equal(0.7, form.Opacity, 2)
             End Sub)
     End Sub
+
+    ' Waits for the page's document, then lets the fade start at once; returns the browser control.
+    Private Shared Function FadeOnceThePageLoads(ByVal form As Form1) As Object
+        Dim browser As Object = Member(form, "AxWebBrowser1")
+        WaitUntil(Function() browser.Document IsNot Nothing)
+        OnFormThread(form, Sub() Member(form, "timerFadeOut").Interval = 100)
+        Return browser
+    End Function
 
     Private Shared Sub MouseEvent(ByVal browser As Control, ByVal name As String)
         GetType(Control).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(browser, {EventArgs.Empty})

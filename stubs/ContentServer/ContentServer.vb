@@ -1,6 +1,7 @@
-' Stand-in for the content server, which can't be had here. Started as "ContentServer.exe PORT", it listens on
-' 127.0.0.1:PORT and is reached as the program's HTTP proxy (http_proxy=http://127.0.0.1:PORT): it answers
-' owp35d.asp with a small page that names the channel asked for, and 404 for any other path.
+' Stand-in for the content server, which can't be had here. Started as "ContentServer.exe PORT", it is reached as
+' the program's HTTP proxy (http_proxy=http://127.0.0.1:PORT): it answers owp35d.asp with a small page that names
+' the channel asked for, and 404 for any other path. Mono's HttpListener takes a proxied request (an absolute URL
+' with another host) only on a wildcard prefix, so it listens on every address of PORT.
 Imports System.Net
 Imports System.Text
 
