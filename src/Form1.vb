@@ -208,12 +208,18 @@ Public Class Form1
         'local_machine
         regKey = Registry.LocalMachine.OpenSubKey("Software\Qualevo\OnlineWallpaper")
 
-        If Not regKey Is Nothing Then getRegChannel = regKey.GetValue("channel", "")
+        If Not regKey Is Nothing Then
+            getRegChannel = regKey.GetValue("channel", "")
+            regKey.Close()
+        End If
         'hkey_current_user
         If "" = getRegChannel Then
             regKey = Registry.CurrentUser.OpenSubKey("Software\Qualevo\OnlineWallpaper")
 
-            If Not regKey Is Nothing Then getRegChannel = regKey.GetValue("channel", "")
+            If Not regKey Is Nothing Then
+                getRegChannel = regKey.GetValue("channel", "")
+                regKey.Close()
+            End If
         End If
 
     End Function

@@ -146,6 +146,14 @@ Public Class FormTests
         WithChannels("machine", "user", Sub() Assert.Equal("machine", getRegChannel.Invoke(form, Nothing)))
         WithChannels("", "user", Sub() Assert.Equal("user", getRegChannel.Invoke(form, Nothing)))
         WithChannels(Nothing, Nothing, Sub() Assert.Equal("", getRegChannel.Invoke(form, Nothing)))
+        ' A channel that is set from outside, as the README sets it, is read at the next call.
+        WithChannels(Nothing, "user",
+            Sub()
+                getRegChannel.Invoke(form, Nothing)
+                File.WriteAllText(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), ".mono/registry/CurrentUser/software/qualevo/onlinewallpaper/values.xml"),
+                    "<values><value name=""channel"" type=""string"">news</value></values>")
+                Assert.Equal("news", getRegChannel.Invoke(form, Nothing))
+            End Sub)
     End Sub
 
     <Fact>
