@@ -67,7 +67,7 @@ Public Class Form1
         AxWebBrowser1.Navigate(URL_TO_NAVIGATE & "?channel=" & getRegChannel)
 
         timerFadeOut.Enabled = True
-        restettingForm()
+        resettingForm()
 
     End Sub
     Private Sub timerFadeOut_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles timerFadeOut.Tick
@@ -136,7 +136,7 @@ Public Class Form1
         Me.SendToBack()
 
     End Sub
-    Private Sub restettingForm()
+    Private Sub resettingForm()
 
         Dim formWidth As Long
         Dim formHeight As Long
